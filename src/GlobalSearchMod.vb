@@ -6,7 +6,7 @@ Module GlobalSearchMod
 	''' <summary>
 	''' Matches any one character outside the allowed set.
 	''' </summary>
-	Friend strExcludeChar As String = "[^a-zA-Z0-9%_':\/\\#$&amp;&quot;@+\- .]"
+	Friend strExcludeChar As String = "[^a-zA-Z0-9%_':\/\\#$&""@+\- .]"
 	Public Function IsInfiniteLoop(ByRef iCounter As Integer, Optional ByRef strError As String = "", Optional ByVal iTries As Integer = 10) As Boolean
 		Return _IsInfiniteLoop(iCounter, strError, iTries)
 	End Function

@@ -61,7 +61,7 @@ Partial Public Class QuickResult
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents PreviousPage As Global.System.Web.UI.WebControls.LinkButton
+    Protected Shadows PreviousPage As Global.System.Web.UI.WebControls.LinkButton
     
     '''<summary>
     '''NextPage control.

@@ -5,7 +5,7 @@ Public Class QuickResult
 
     'This call is required by the Web Form Designer.
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
-
+        AddHandler PreviousPage.Click, AddressOf PreviousPage_Click
     End Sub
 
     'NOTE: The following placeholder declaration is required by the Web Form Designer.
@@ -74,7 +74,7 @@ Public Class QuickResult
         LoadData(DGPaging.Paging.GotoFirstPage)
     End Sub
 
-    Private Sub PreviousPage_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles PreviousPage.Click
+    Private Sub PreviousPage_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         LoadData(DGPaging.Paging.GotoPrevPage)
     End Sub
 

@@ -236,7 +236,7 @@ Public Class QuickSearch
                     "ORDER BY dvf"
             ' The module's ConnStr Description is used as an appSettings key. When it is missing,
             ' modData.ConnStr is used.
-            cblFields.ConnectionString = NZStr(Configuration.ConfigurationSettings.AppSettings(NZStr(ExecSQLScalar("SELECT Description FROM tblMainLookup WHERE LookupCat = " & SQLQuotes(ddlModules.SelectedValue, DBType.DBStringN) & " AND LookupKey = 'ConnStr'", 240, False, ""), "")), modData.ConnStr)
+            cblFields.ConnectionString = NZStr(System.Configuration.ConfigurationSettings.AppSettings(NZStr(ExecSQLScalar("SELECT Description FROM tblMainLookup WHERE LookupCat = " & SQLQuotes(ddlModules.SelectedValue, DBType.DBStringN) & " AND LookupKey = 'ConnStr'", 240, False, ""), "")), modData.ConnStr)
 
             cblFields.Populate(False, "", "")
             ' Every field starts checked, so leaving the list untouched searches all fields.

@@ -67,7 +67,7 @@ Public Class SearchLR
         Return String.Equals(resolved.Authority, Request.Url.Authority, StringComparison.OrdinalIgnoreCase)
     End Function
 
-    Protected WithEvents frmTop As HtmlControls.HtmlIframe
-    Protected WithEvents frmBottom As HtmlControls.HtmlIframe
+    Protected WithEvents frmTop As HtmlControls.HtmlContainerControl
+    Protected WithEvents frmBottom As HtmlControls.HtmlContainerControl
 
 End Class
