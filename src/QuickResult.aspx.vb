@@ -56,9 +56,9 @@ Public Class QuickResult
         p.strWhere = "SearchID = " & NZInt(ViewState("CSID"), 0)
         p.strKeyField = "tblGlobalSearchResult.ID"
 
-        ' ID breaks ties between equal match strengths, which keeps row order stable from page to
-        ' page.
-        p.strOrderBy = "PercentMatch DESC, tblGlobalSearchResult.ID"
+        ' The column chosen in the header (the sort expression before '|') in its saved direction;
+        ' ID breaks ties, which keeps row order stable from page to page.
+        p.strOrderBy = Split(ViewState("strOrderBy"), "|")(0) & ViewState("strOrderDir") & ", tblGlobalSearchResult.ID"
         p.GenGrid(PagingOpt, False)
 
         dgResult.Visible = pnlPaging.Visible
