@@ -101,3 +101,8 @@ INSERT INTO tblDocumentAccess VALUES (1, N'guest');
 INSERT INTO tblDocumentAccess VALUES (2, N'guest');
 INSERT INTO tblDocumentAccess VALUES (3, N'admin');
 INSERT INTO tblDocumentAccess VALUES (4, N'guest');
+
+-- For GSSearch.Search, which needs every searched table to expose the result's key column.
+CREATE VIEW vwProductSearch AS SELECT ProductID AS Key1, ProductName, ProductInfo FROM tblProducts;
+INSERT INTO tblMainLookup VALUES (N'ProductSearchFields', N'1|Name', N'vwProductSearch|ProductName', 60);
+INSERT INTO tblMainLookup VALUES (N'ProductSearchFields', N'2|Details', N'vwProductSearch|ProductInfo', 40);
