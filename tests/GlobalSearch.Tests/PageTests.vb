@@ -1,0 +1,73 @@
+Imports Xunit
+
+''' <summary>The pages through the running site (scripts/start), as a browser uses them.</summary>
+Public Class PageTests
+    Private ReadOnly Browser As New Browser
+
+    <Fact>
+    Public Sub GlobalSearchListsModulesAndSendsTheSearchToSearchLR()
+        Assert.Contains("<option value=""Products"">Products</option>", Browser.Open("GlobalSearch.aspx"))
+        Assert.Contains("<option value=""Documents"">Documents</option>", Browser.Html)
+        Assert.Matches("<script>window\.parent\.document\.location\.replace\('/portal/GlobalSearch/GlobalSearch/SearchLR\.aspx\?CSID=\d+'\);</script>",
+                       Browser.Post("GlobalSearch.aspx", "txtSearch", "oak", "btnSearch", "Search", "ddlModules", "-1"))
+    End Sub
+
+    <Fact>
+    Public Sub EmptySearchAlertsAndStays()
+        Browser.Open("GlobalSearch.aspx")
+        Browser.Post("GlobalSearch.aspx", "txtSearch", "", "btnSearch", "Search", "ddlModules", "-1")
+        Assert.Contains("<script>alert('Invalid search string. Please refine your search string.');</script>", Browser.Html)
+        Assert.DoesNotContain("SearchLR.aspx", Browser.Html)
+    End Sub
+
+    <Fact>
+    Public Sub SearchLRGivesEachFrameTheOthersAddressAndTheQuery()
+        Browser.Open("SearchLR.aspx?CSID=7&ModName=Products")
+        Assert.Contains("id=""frmTop"" name=""SearchBar"" src=""QuickSearch.aspx?bp=QuickResult.aspx&amp;CSID=7&amp;ModName=Products""", Browser.Html)
+        Assert.Contains("id=""frmBottom"" name=""SearchResult"" src=""QuickResult.aspx?tp=QuickSearch.aspx&amp;CSID=7&amp;ModName=Products""", Browser.Html)
+    End Sub
+
+    <Fact>
+    Public Sub QuickSearchLoadsTheResultsOfTheNewSearch()
+        Dim earlier As Integer = Browser.Search("oak")
+        Browser.Open("QuickSearch.aspx?bp=QuickResult.aspx&CSID=" & earlier)
+        Browser.Post("QuickSearch.aspx?bp=QuickResult.aspx&CSID=" & earlier, "txtSearch", "table", "btnSearch", "Search", "ddlModules", "-1")
+        Dim csid As Integer = CInt(Text.RegularExpressions.Regex.Match(Browser.Html, ".replace\('PleaseWait\.aspx','QuickResult\.aspx'\) \+ .*? \+ '&csid=(\d+)';window\.parent\.frames\['SearchResult'\]\.document\.location\.replace\(").Groups(1).Value)
+        Assert.True(csid > earlier)
+    End Sub
+
+    <Fact>
+    Public Sub QuickResultListsStrongestFirstAndPages()
+        Dim csid As Integer = Browser.Search("oak")
+        Browser.Open("QuickResult.aspx?csid=" & csid)
+        Assert.Equal({"Oak Dining Table", "Oak Coffee Table", "Oak Wardrobe", "Oak care guide", "Oak Office Desk"}, Browser.Titles)
+        Assert.Contains("<span id=""lblResultCount"">7</span>", Browser.Html)
+        Browser.Post("QuickResult.aspx?csid=" & csid, "__EVENTTARGET", "NextPage")
+        Assert.Equal({"Red Bookshelf", "Queen Bed Frame"}, Browser.Titles)
+    End Sub
+
+    <Fact>
+    Public Sub SortHeaderTurnsTheOrderAndBack()
+        Dim csid As Integer = Browser.Search("oak")
+        Browser.Open("QuickResult.aspx?csid=" & csid)
+        Browser.Post("QuickResult.aspx?csid=" & csid, "__EVENTTARGET", "dgResult$ctl00$ctl00")
+        Assert.Equal({"Red Bookshelf", "Queen Bed Frame", "Oak Office Desk", "Oak Dining Table", "Oak Coffee Table"}, Browser.Titles)
+        Browser.Post("QuickResult.aspx?csid=" & csid, "__EVENTTARGET", "dgResult$ctl00$ctl00")
+        Assert.Equal({"Oak Dining Table", "Oak Coffee Table", "Oak Wardrobe", "Oak care guide", "Oak Office Desk"}, Browser.Titles)
+    End Sub
+
+    <Fact>
+    Public Sub AdvancedOptionsListTheModulesFieldsAllChecked()
+        Browser.Open("GlobalSearch.aspx")
+        Browser.Post("GlobalSearch.aspx", "__EVENTTARGET", "lbnAdvOpt", "ddlModules", "Products")
+        Assert.Contains("name=""cblFields$0"" checked=""checked"" value=""1"" /><label for=""cblFields_0"">Name</label>", Browser.Html)
+        Assert.Contains("name=""cblFields$1"" checked=""checked"" value=""2"" /><label for=""cblFields_1"">Details</label>", Browser.Html)
+    End Sub
+
+    <Fact>
+    Public Sub QuickSearchShowsTheSessionsSearchTextOnce()
+        Browser.Search("oak table")
+        Assert.Contains("value=""oak table""", Browser.Open("QuickSearch.aspx?bp=QuickResult.aspx"))
+        Assert.DoesNotContain("value=""oak table""", Browser.Open("QuickSearch.aspx?bp=QuickResult.aspx"))
+    End Sub
+End Class
