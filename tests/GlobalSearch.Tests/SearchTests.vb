@@ -5,7 +5,7 @@ Imports Xunit
 ''' <summary>GSSearch's public calls against the SQL Server stand-in and the sample settings.</summary>
 Public Class SearchTests
     Shared Sub New()
-        modData.ConnStr = GlobalSearchMod.InitApp()
+        modData.ConnStr = Configuration.ConfigurationManager.ConnectionStrings.Item("CydeVio").ConnectionString
     End Sub
 
     ''' <summary>
