@@ -73,6 +73,14 @@ Public Class SearchTests
     End Sub
 
     <Fact>
+    Public Sub ResultAndDisplayRefuseAModuleWithoutKeys()
+        Dim strError As String = ""
+        Assert.Equal(-1, GSSearch.GenerateResult(1, "»oak»", "tblGlobalSearchResult", "tblMainLookup", "ProductFields", "Products", "", "", "", "", "", "", "", "", "Target", modData.ConnStr, strError))
+        Assert.Equal(-1, GSSearch.GenerateDisplay(1, "tblGlobalSearchResult", "Products", "", "", "", "ProductName", "N''", "N'#'", "N''", "N''", "N''", "N''", "N''", "tblProducts", modData.ConnStr, strError))
+        Assert.Equal("Invalid key fieldInvalid Keys Fields", strError)
+    End Sub
+
+    <Fact>
     Public Sub SelfContainedSearchRegistersAndScores()
         Dim strError As String = ""
         Dim id As Integer = GSSearch.Search(modData.ConnStr, "oak", "tblGlobalSearch", "tblGlobalSearchResult", "tblMainLookup", "ProductSearchFields", "Key1", strError)
