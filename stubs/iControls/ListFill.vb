@@ -10,7 +10,6 @@ Friend Module ListFill
         Using da As New SqlDataAdapter(SQL, ConnectionString)
             da.Fill(dt)
         End Using
-        List.Items.Clear()
         List.DataValueField = "dvf"
         List.DataTextField = "dtf"
         List.DataSource = dt
