@@ -1,6 +1,7 @@
 ' Stand-in for SQL Server: listens on a loopback port, speaks the part of TDS 7.4 that Mono's
 ' SqlClient uses (PRELOGIN without encryption, LOGIN7, SQL batches and sp_executesql calls) and
-' hands each statement, rewritten by TSql, to one SQLite database file.
+' hands each statement, rewritten by TSql, to a SQLite database file: the given one, or for a login
+' that names another database (Initial Catalog) the file of that name, with .db, beside it.
 ' Usage: SqlServer <port> <database file> [T-SQL script to run at start]
 Imports System.IO
 Imports System.Net
@@ -49,7 +50,15 @@ Module Program
                     If data Is Nothing Then Exit Do
                     Select Case type
                         Case &H12 : Send(stream, PreLoginReply())
-                        Case &H10 : Send(stream, LoginReply())
+                        Case &H10
+                            ' LOGIN7 gives the database's offset and length in characters at 68.
+                            Dim catalog As String = Encoding.Unicode.GetString(data, BitConverter.ToUInt16(data, 68), 2 * BitConverter.ToUInt16(data, 70))
+                            If catalog <> "" Then
+                                db.Close()
+                                db.ConnectionString = "Data Source=" & Path.Combine(Path.GetDirectoryName(DbFile), catalog & ".db")
+                                db.Open()
+                            End If
+                            Send(stream, LoginReply())
                         Case &H1, &H3 : Send(stream, Execute(db, data, type = &H3))
                         Case &H6 : Send(stream, Done(&HFD, &H20, 0, 0))
                     End Select
