@@ -191,9 +191,9 @@ Public Class GlobalSearchMain
                     Case "SEARCHCAT"
                         SearchCat = NZStr(r.Item("Description"))
                     Case "CONNSTR"
-                        ' Any CONNSTR row switches result generation to the "CydeVio" connection
-                        ' string. Its Description is not read here.
-                        ConnStr = System.Configuration.ConfigurationManager.ConnectionStrings.Item("CydeVio").ConnectionString
+                        ' Its Description names an appSettings key, as in LoadFields. With no such
+                        ' key, the page's ConnStr stays.
+                        ConnStr = NZStr(System.Configuration.ConfigurationManager.AppSettings.Item(NZStr(r.Item("Description"))), ConnStr)
                     Case "OLLIT"
                         OnLineLit = NZStr(r.Item("Description"))
                     Case "ILLIT"

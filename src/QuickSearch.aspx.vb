@@ -169,9 +169,9 @@ Public Class QuickSearch
                     Case "JS" : LinkTarget = NZStr(dr("Description"), "")
                     Case "TBLLOOKUP" : TblLookupCol = NZStr(dr("Description"), "")
                     Case "SEARCHCAT" : SearchCat = NZStr(dr("Description"), "")
-                    ' The row's Description is not read. Any CONNSTR row switches to the
-                    ' "CydeVio" connection string.
-                    Case "CONNSTR" : ConnStr = System.Configuration.ConfigurationManager.ConnectionStrings("CydeVio").ConnectionString
+                    ' The row's Description names an appSettings key, as in LoadFields. With no
+                    ' such key, modData.ConnStr stays.
+                    Case "CONNSTR" : ConnStr = NZStr(System.Configuration.ConfigurationManager.AppSettings(NZStr(dr("Description"), "")), ConnStr)
                     Case "OLLIT" : OLLit = NZStr(dr("Description"), "")
                     Case "ILLIT" : ILLit = NZStr(dr("Description"), "")
                     Case "IRLIT" : IRLit = NZStr(dr("Description"), "")

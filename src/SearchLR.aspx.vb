@@ -31,11 +31,11 @@ Public Class SearchLR
             If Request.QueryString("tp") <> "" AndAlso IsLocalUrl(Request.QueryString("tp")) Then frmTop.Attributes("src") = Request.QueryString("tp")
             If Request.QueryString("bp") <> "" AndAlso IsLocalUrl(Request.QueryString("bp")) Then frmBottom.Attributes("src") = Request.QueryString("bp")
             ' Both addresses are read before any appending, so each frame gets the other's plain
-            ' address.
+            ' address, URL-encoded with its own query.
             Dim TopSrc As String = frmTop.Attributes("src")
             Dim BotSrc As String = frmBottom.Attributes("src")
-            frmTop.Attributes("src") &= "&bp=" & BotSrc
-            frmBottom.Attributes("src") &= "&tp=" & TopSrc
+            frmTop.Attributes("src") &= "&bp=" & Server.UrlEncode(BotSrc)
+            frmBottom.Attributes("src") &= "&tp=" & Server.UrlEncode(TopSrc)
 
             Dim k As String
             For Each k In Request.QueryString.Keys
@@ -44,15 +44,15 @@ Public Class SearchLR
                 Case "bp"
                 Case "tp"
                 Case Else
-                    frmTop.Attributes("src") &= "&" & k & "=" & Request.QueryString(k)
-                    frmBottom.Attributes("src") &= "&" & k & "=" & Request.QueryString(k)
+                    frmTop.Attributes("src") &= "&" & k & "=" & Server.UrlEncode(Request.QueryString(k))
+                    frmBottom.Attributes("src") &= "&" & k & "=" & Server.UrlEncode(Request.QueryString(k))
                 End Select
             Next
 
-            ' Only the first '&' becomes '?'. Example: "Top.aspx&bp=Bot.aspx&ModName=X" becomes
-            ' "Top.aspx?bp=Bot.aspx&ModName=X".
-            frmTop.Attributes("src") = Replace(frmTop.Attributes("src"), "&", "?", 1, 1)
-            frmBottom.Attributes("src") = Replace(frmBottom.Attributes("src"), "&", "?", 1, 1)
+            ' Where an address has no query of its own, the first '&' becomes '?'. Example:
+            ' "Top.aspx&bp=Bot.aspx&ModName=X" becomes "Top.aspx?bp=Bot.aspx&ModName=X".
+            If InStr(TopSrc, "?") = 0 Then frmTop.Attributes("src") = Replace(frmTop.Attributes("src"), "&", "?", 1, 1)
+            If InStr(BotSrc, "?") = 0 Then frmBottom.Attributes("src") = Replace(frmBottom.Attributes("src"), "&", "?", 1, 1)
         End If
     End Sub
 

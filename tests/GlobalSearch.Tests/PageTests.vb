@@ -1,3 +1,4 @@
+Imports System.Data.SqlClient
 Imports Xunit
 
 ''' <summary>The pages through the running site (scripts/start), as a browser uses them.</summary>
@@ -25,6 +26,10 @@ Public Class PageTests
         Browser.Open("SearchLR.aspx?CSID=7&ModName=Products")
         Assert.Contains("id=""frmTop"" name=""SearchBar"" src=""QuickSearch.aspx?bp=QuickResult.aspx&amp;CSID=7&amp;ModName=Products""", Browser.Html)
         Assert.Contains("id=""frmBottom"" name=""SearchResult"" src=""QuickResult.aspx?tp=QuickSearch.aspx&amp;CSID=7&amp;ModName=Products""", Browser.Html)
+        ' An address with a query of its own, and a value holding an &, reach each frame whole.
+        Browser.Open("SearchLR.aspx?CSID=7&ModName=Tables%20%26%20Chairs&bp=QuickResult.aspx%3Fx%3D1")
+        Assert.Contains("src=""QuickSearch.aspx?bp=QuickResult.aspx%3fx%3d1&amp;CSID=7&amp;ModName=Tables+%26+Chairs""", Browser.Html)
+        Assert.Contains("src=""QuickResult.aspx?x=1&amp;tp=QuickSearch.aspx&amp;CSID=7&amp;ModName=Tables+%26+Chairs""", Browser.Html)
     End Sub
 
     <Fact>
@@ -70,4 +75,36 @@ Public Class PageTests
         Assert.Contains("value=""oak table""", Browser.Open("QuickSearch.aspx?bp=QuickResult.aspx"))
         Assert.DoesNotContain("value=""oak table""", Browser.Open("QuickSearch.aspx?bp=QuickResult.aspx"))
     End Sub
+
+    <Fact>
+    Public Sub BothSearchPagesSearchAModuleInTheDatabaseThatItsConnStrRowNames()
+        Dim archive As String = Configuration.ConfigurationManager.AppSettings("ArchiveDB")
+        ' The stand-in keeps this second database until the next start, so the sample goes in once.
+        Try
+            Count(archive, "SELECT COUNT(*) FROM tblProducts")
+        Catch ex As SqlException
+            Count(archive, IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../src/App_Data/GlobalSearch.sql")))
+        End Try
+        Dim main As String = Configuration.ConfigurationManager.ConnectionStrings.Item("CydeVio").ConnectionString
+        Count(main, "INSERT INTO tblMainLookup VALUES (N'Products', N'ConnStr', N'ArchiveDB', 0)")
+        Try
+            Dim csid As Integer = Browser.Search("oak")
+            Assert.Equal(6, Count(archive, "SELECT COUNT(*) FROM tblGlobalSearchResult WHERE SearchID = @SearchID", csid))
+            Browser.Open("QuickSearch.aspx?bp=QuickResult.aspx")
+            Browser.Post("QuickSearch.aspx?bp=QuickResult.aspx", "txtSearch", "oak", "btnSearch", "Search", "ddlModules", "Products")
+            csid = CInt(Text.RegularExpressions.Regex.Match(Browser.Html, "'&csid=(\d+)'").Groups(1).Value)
+            Assert.Equal(6, Count(archive, "SELECT COUNT(*) FROM tblGlobalSearchResult WHERE SearchID = @SearchID", csid))
+        Finally
+            Count(main, "DELETE FROM tblMainLookup WHERE LookupCat = N'Products' AND LookupKey = N'ConnStr'")
+        End Try
+    End Sub
+
+    ''' <summary>Runs SQL, with any @SearchID, on the database of ConnStr; gives the first value, or 0.</summary>
+    Private Shared Function Count(ByVal ConnStr As String, ByVal SQL As String, Optional ByVal SearchID As Integer = 0) As Integer
+        Using cnn As New SqlConnection(ConnStr), cmd As New SqlCommand(SQL, cnn)
+            If SearchID > 0 Then cmd.Parameters.AddWithValue("@SearchID", SearchID)
+            cnn.Open()
+            Return CInt(If(cmd.ExecuteScalar(), 0))
+        End Using
+    End Function
 End Class
