@@ -79,7 +79,7 @@ Class DGPaging
             Dim strSQLStmt As String
             Dim strWCnd As String
             If (CInt(cmbPage.SelectedValue) - 1) * DG.PageSize > 0 Then
-                strWCnd = " WHERE " & IIf(Len(strWhere) > 0, strWhere + " AND ", "") & strKeyField & " NOT IN (" &
+                strWCnd = " WHERE " & IIf(Len(strWhere) > 0, "(" + strWhere + ") AND ", "") & strKeyField & " NOT IN (" &
                           "SELECT TOP " & (CInt(cmbPage.SelectedValue) - 1) * DG.PageSize & " " & strKeyField & " FROM " & strFrom &
                           IIf(Len(strWhere) > 0, " WHERE " + strWhere, "") & IIf(Len(strGroupBy) > 0, " Group By " + strGroupBy, "") &
                           IIf(Len(strOrderBy) > 0, " ORDER BY " + strOrderBy, "") & ")"
@@ -113,6 +113,9 @@ Class DGPaging
         If Len(strPagingCnt) = 0 Then
             strPagingCnt = "SELECT Count(" & strKeyField & ") FROM " & strFrom &
                     IIf(Len(strWhere) > 0, " WHERE " & strWhere, "")
+            ' With grouping the grid lists one row for each group, so the groups are counted.
+            If Len(strGroupBy) > 0 Then strPagingCnt = "SELECT Count(*) FROM (SELECT " & strKeyField & " AS K FROM " & strFrom &
+                    IIf(Len(strWhere) > 0, " WHERE " & strWhere, "") & " Group By " & strGroupBy & ") G"
         End If
 
         Dim SqlCommand1 As SqlCommand
@@ -128,6 +131,7 @@ Class DGPaging
         If DWC1 > 0 Then
             Dim i As Integer
 
+            lblNR.Text = ""
             lblTotalPages.Text = TP
             cmbPage.Items.Clear()
             For i = 1 To TP
@@ -142,6 +146,8 @@ L0:
         SqlCommand1 = Nothing
         Exit Sub
 L1:
+        SqlConnection1.Close()
+        lblNR.Text = HttpUtility.HtmlEncode(Err.Description) & "<br>"
         PC.Visible = False
         GoTo L0
     End Sub
