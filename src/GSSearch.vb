@@ -223,7 +223,7 @@ Optional ByVal SearchScope As String = Nothing) As Integer
             m = m.NextMatch()
         Loop
         'Remove exclude words
-        Dim s2 As String = Trim(Regex.Replace(" " & s1 & " ", GlobalSearchMod.strExcludeList, " "))
+        Dim s2 As String = Trim(Regex.Replace(" " & s1.Replace(" ", "  ") & " ", GlobalSearchMod.strExcludeList, " "))
         ' Only words that survive strExcludeList are added. A word already present with or without
         ' a sign is skipped, so "red +red" keeps only +red.
         If Len(s2) > 0 Then
@@ -255,7 +255,7 @@ Optional ByVal SearchScope As String = Nothing) As Integer
         sSQL = "DELETE FROM " & tblSearch & " WHERE SearchOn < DATEADD(dd,-2,GETDATE())"
         ' Sessions older than two days are purged on every new search, so an older SearchID may no
         ' longer exist.
-        ExecSQLNonQuery(sSQL, 240, False, "")
+        ExecSQLNonQueryCustom(sSQL, _ConnStr, 240, False, "")
 
         'Always insert to record SearchString in tblSearch
         sSQL = "INSERT INTO " & tblSearch & " (SearchString) Values (" & SQLQuotes(sIncludeKeywords, DBType.DBStringN) & ");SELECT SCOPE_IDENTITY();"
