@@ -41,8 +41,7 @@ Module Program
     End Sub
 
     Private Sub Serve(ByVal client As TcpClient)
-        Using db As New SqliteConnection("Data Source=" & DbFile), stream As NetworkStream = client.GetStream()
-            db.Open()
+        Using db As New SqliteConnection, stream As NetworkStream = client.GetStream()
             Try
                 Do
                     Dim type As Byte
@@ -53,11 +52,8 @@ Module Program
                         Case &H10
                             ' LOGIN7 gives the database's offset and length in characters at 68.
                             Dim catalog As String = Encoding.Unicode.GetString(data, BitConverter.ToUInt16(data, 68), 2 * BitConverter.ToUInt16(data, 70))
-                            If catalog <> "" Then
-                                db.Close()
-                                db.ConnectionString = "Data Source=" & Path.Combine(Path.GetDirectoryName(DbFile), catalog & ".db")
-                                db.Open()
-                            End If
+                            db.ConnectionString = "Data Source=" & If(catalog = "", DbFile, Path.Combine(Path.GetDirectoryName(DbFile), catalog & ".db"))
+                            db.Open()
                             Send(stream, LoginReply())
                         Case &H1, &H3 : Send(stream, Execute(db, data, type = &H3))
                         Case &H6 : Send(stream, Done(&HFD, &H20, 0, 0))
