@@ -59,13 +59,13 @@ Public Class GlobalSearchMain
     Private Sub btnSearch_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSearch.Click
 
         Dim SID As Integer
-        Dim SSrt As String
+        Dim SearchStr As String
         Dim strError As String = String.Empty
-        SSrt = GSSearch.GenerateSearchString(txtSearch.Text, strError)
+        SearchStr = GSSearch.GenerateSearchString(txtSearch.Text, strError)
 
         If Len(strError) <= 0 Then
             '-- Generate search ID in tblGlobalSearch table.
-            SID = GSSearch.GenerateSearchID(SSrt, "tblGlobalSearch", strError)
+            SID = GSSearch.GenerateSearchID(SearchStr, "tblGlobalSearch", strError)
 
 			' When SID is not positive, the alert below shows whatever GenerateSearchID put in
 			' strError.
@@ -76,11 +76,11 @@ Public Class GlobalSearchMain
 				If ddlModules.SelectedValue = "-1" Then
 					'-- All Modules
 					For cnt As Integer = 1 To ddlModules.Items.Count - 1
-                        DoSearch(SID, SSrt, ddlModules.Items(cnt).Value, strError, [Enum].Parse(GetType(GSSearch.MatchType), rblMatchType.SelectedValue))
+                        DoSearch(SID, SearchStr, ddlModules.Items(cnt).Value, strError, [Enum].Parse(GetType(GSSearch.MatchType), rblMatchType.SelectedValue))
                     Next
 				Else
 					'-- One Module
-					DoSearch(SID, SSrt, ddlModules.SelectedValue, strError, [Enum].Parse(GetType(GSSearch.MatchType), rblMatchType.SelectedValue), cblFields.SelectedValues("|"))
+					DoSearch(SID, SearchStr, ddlModules.SelectedValue, strError, [Enum].Parse(GetType(GSSearch.MatchType), rblMatchType.SelectedValue), cblFields.SelectedValues("|"))
 				End If
 
 				' strError collects messages from every module, so one failing module blocks the
@@ -120,10 +120,10 @@ Public Class GlobalSearchMain
         Dim View As String
         Dim Title As String
         Dim Description As String
-        Dim Ink As String
+        Dim Link As String
         Dim Target As String
-        Dim OnLineLit As String
-        Dim InLineLit As String
+        Dim OLLit As String
+        Dim ILLit As String
         Dim IRLit As String
         Dim ORLit As String
         Dim ConnStr As String
@@ -150,12 +150,12 @@ Public Class GlobalSearchMain
             ' expected in the same form.
             Title = "N''"
             Description = "N''"
-            Ink = "N'#'"
+            Link = "N'#'"
             TblLookup = ""
             SearchCat = ""
             Target = SQLQuotes("'_self'", DBType.DBStringN)
-            OnLineLit = "N''"
-            InLineLit = "N''"
+            OLLit = "N''"
+            ILLit = "N''"
             IRLit = "N''"
             ORLit = "N''"
             ConnStr = modData.ConnStr
@@ -183,7 +183,7 @@ Public Class GlobalSearchMain
                     Case "DESC"
                         Description = NZStr(r.Item("Description"))
                     Case "LINK"
-                        Ink = NZStr(r.Item("Description"))
+                        Link = NZStr(r.Item("Description"))
                     Case "JS"
                         Target = NZStr(r.Item("Description"))
                     Case "TBLLOOKUP"
@@ -195,9 +195,9 @@ Public Class GlobalSearchMain
                         ' key, the page's ConnStr stays.
                         ConnStr = NZStr(System.Configuration.ConfigurationManager.AppSettings.Item(NZStr(r.Item("Description"))), ConnStr)
                     Case "OLLIT"
-                        OnLineLit = NZStr(r.Item("Description"))
+                        OLLit = NZStr(r.Item("Description"))
                     Case "ILLIT"
-                        InLineLit = NZStr(r.Item("Description"))
+                        ILLit = NZStr(r.Item("Description"))
                     Case "IRLIT"
                         IRLit = NZStr(r.Item("Description"))
                     Case "ORLIT"
@@ -218,7 +218,7 @@ Public Class GlobalSearchMain
             '-- Generate search result.
             If GSSearch.GenerateResult(SearchID, SearchString, "tblGlobalSearchResult", TblLookup, SearchCat, ModName, Key1, Key2, Key3, TblSec, TblSecOn, FKey1, FKey2, FKey3, TargetFld, ConnStr, strError, Matching, SearchScope) > 0 Then
                 '-- Generate display record.
-                If GSSearch.GenerateDisplay(SearchID, "tblGlobalSearchResult", ModName, Key1, Key2, Key3, Title, Description, Ink, Target, OnLineLit, InLineLit, IRLit, ORLit, View, modData.ConnStr, strError) > 0 Then
+                If GSSearch.GenerateDisplay(SearchID, "tblGlobalSearchResult", ModName, Key1, Key2, Key3, Title, Description, Link, Target, OLLit, ILLit, IRLit, ORLit, View, modData.ConnStr, strError) > 0 Then
 
                 End If
             End If
