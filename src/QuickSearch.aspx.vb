@@ -86,11 +86,11 @@ Public Class QuickSearch
                 ' appears for a single module.
                 If ddlModules.SelectedValue = "-1" Then
                     For i = 1 To ddlModules.Items.Count - 1
-                        DoSearch(SearchID, SearchStr, ddlModules.Items(i).Value, strError, CType(System.Enum.Parse(GetType(GSSearch.MatchType), rblMatchType.SelectedValue), GSSearch.MatchType))
+                        DoSearch(SearchID, SearchStr, ddlModules.Items(i).Value, strError, System.Enum.Parse(GetType(GSSearch.MatchType), rblMatchType.SelectedValue))
                     Next
                 Else
                     ' The checked fields are passed as one "|"-joined string.
-                    DoSearch(SearchID, SearchStr, ddlModules.SelectedValue, strError, CType(System.Enum.Parse(GetType(GSSearch.MatchType), rblMatchType.SelectedValue), GSSearch.MatchType), cblFields.SelectedValues("|"))
+                    DoSearch(SearchID, SearchStr, ddlModules.SelectedValue, strError, System.Enum.Parse(GetType(GSSearch.MatchType), rblMatchType.SelectedValue), cblFields.SelectedValues("|"))
                 End If
 
                 ' Results are shown even when some modules failed.
@@ -121,10 +121,10 @@ Public Class QuickSearch
         'Changed to use generic search class library
 
         Dim sSQL As String, dt As New DataTable
-        Dim ConnStr As String, TblName As String, CatKey1 As String, CatKey2 As String, CatKey3 As String
+        Dim ConnStr As String, CatKey1 As String, CatKey2 As String, CatKey3 As String
         Dim ViewName As String, DspTitle As String, DspDesc As String, LinkStr As String, LinkTarget As String, OLLit As String
-        Dim ILLit As String, IRLit As String, Order As String, SearchCat As String, dr As DataRow
-        Dim TblLookupCol As String, strTblSec As String, strTblSecCon As String, strDVF1 As String, strDVF2 As String, strDVF3 As String, strDTF As String
+        Dim ILLit As String, IRLit As String, ORLit As String, SearchCat As String, dr As DataRow
+        Dim TblLookupCol As String, strTblSec As String, strTblSecCon As String, strFKey1 As String, strFKey2 As String, strFKey3 As String, strTargetFld As String
 
         'Get settings from main lookup table for the selected module
         sSQL = "SELECT LookupKey, Description FROM tblMainLookup " & _
@@ -145,15 +145,15 @@ Public Class QuickSearch
             OLLit = "N''"
             ILLit = "N''"
             IRLit = "N''"
-            Order = "N''"
+            ORLit = "N''"
             ConnStr = modData.ConnStr
             strTblSec = ""
             strTblSecCon = ""
-            strDVF1 = ""
-            strDVF2 = ""
-            strDVF3 = ""
+            strFKey1 = ""
+            strFKey2 = ""
+            strFKey3 = ""
             ' No lookup key sets this, so it is always "Target".
-            strDTF = "Target"
+            strTargetFld = "Target"
 
             For Each dr In dt.Rows
                 ' Keys are matched without regard to case. Unknown keys are ignored, and when a
@@ -175,23 +175,23 @@ Public Class QuickSearch
                     Case "OLLIT" : OLLit = NZStr(dr("Description"), "")
                     Case "ILLIT" : ILLit = NZStr(dr("Description"), "")
                     Case "IRLIT" : IRLit = NZStr(dr("Description"), "")
-                    Case "ORLIT" : Order = NZStr(dr("Description"), "")
+                    Case "ORLIT" : ORLit = NZStr(dr("Description"), "")
                     Case "TBLSEC" : strTblSec = NZStr(dr("Description"), "")
                     Case "TBLSECON" : strTblSecCon = NZStr(dr("Description"), "")
-                    Case "FKEY1" : strDVF1 = NZStr(dr("Description"), "")
-                    Case "FKEY2" : strDVF2 = NZStr(dr("Description"), "")
-                    Case "FKEY3" : strDVF3 = NZStr(dr("Description"), "")
+                    Case "FKEY1" : strFKey1 = NZStr(dr("Description"), "")
+                    Case "FKEY2" : strFKey2 = NZStr(dr("Description"), "")
+                    Case "FKEY3" : strFKey3 = NZStr(dr("Description"), "")
                 End Select
             Next
 
             If GSSearch.GenerateResult(SearchID, SearchString, "tblGlobalSearchResult", TblLookupCol, _
-                SearchCat, ModName, CatKey1, CatKey2, CatKey3, strTblSec, strTblSecCon, strDVF1, _
-                strDVF2, strDVF3, strDTF, ConnStr, strError, Matching, SearchScope) > 0 Then
+                SearchCat, ModName, CatKey1, CatKey2, CatKey3, strTblSec, strTblSecCon, strFKey1, _
+                strFKey2, strFKey3, strTargetFld, ConnStr, strError, Matching, SearchScope) > 0 Then
 
                 ' The display step always uses modData.ConnStr, whatever ConnStr the module set.
                 ' It only runs when GenerateResult returned more than 0.
                 If GSSearch.GenerateDisplay(SearchID, "tblGlobalSearchResult", ModName, CatKey1, CatKey2, CatKey3, _
-                        DspTitle, DspDesc, LinkStr, LinkTarget, OLLit, ILLit, IRLit, Order, ViewName, modData.ConnStr, strError) <= 0 Then
+                        DspTitle, DspDesc, LinkStr, LinkTarget, OLLit, ILLit, IRLit, ORLit, ViewName, modData.ConnStr, strError) <= 0 Then
                     'error occurred
                 End If
             End If
