@@ -272,14 +272,14 @@ Optional ByVal SearchScope As String = Nothing) As Integer
         Dim bIsEmptySearchString As Boolean
         Dim sQueryPoints As String
         Dim iCntPositiveKeyword As Integer
-        Dim bNoExclusions As Boolean
+        Dim bNoInclusions As Boolean
 
         sWhere_PlusQuery = ""
         sWhere_MinusQuery = ""
         sWhere_Query = ""
         sQueryPoints = ""
         iCntPositiveKeyword = 0
-        bNoExclusions = False
+        bNoInclusions = False
         ' Strip the leading and trailing », then split: »+car»-blue»red» gives +car, -blue and
         ' red.
         For Each _s As String In Regex.Split(Mid(sIncludeKeywords, 2, Len(sIncludeKeywords) - 2), "»")
@@ -313,7 +313,7 @@ Optional ByVal SearchScope As String = Nothing) As Integer
             ' already gone, so the per-field replacement later has no effect.
             sQueryPoints = Replace(sQueryPoints, "«Points»", "5")
         Else
-            bNoExclusions = True
+            bNoInclusions = True
             sWhere = Mid(sWhere_Query, 5)
             ' With no + words, every field scores its full DispOrder. Each plain keyword the field
             ' lacks then subtracts DispOrder/N. For example, DispOrder 30 with red, blue and green
@@ -352,27 +352,27 @@ Optional ByVal SearchScope As String = Nothing) As Integer
         ExecSQLDRCustom(sSQL, dtSearchFields, _ConnStr, 240, False, "")
 
         sSQL = ""
-        Dim CurrentTblFields As String = ""
+        Dim CurrentTblName As String = ""
         Dim sIgnoreExcludeQuery As String = ""
         Dim sPositiveWhere As String = ""
         Dim sUnion As String = ""
         Dim sExcludeQuery As String = ""
-        Dim tblFields, ModName, FieldsName, sPositiveQuery, sNegativeQuery As String
+        Dim tblFields, TblName, FieldsName, sPositiveQuery, sNegativeQuery As String
         Dim j As Integer
         For Each dr As DataRow In dtSearchFields.Rows
             tblFields = NZStr(dr("tblFields"), "")
             ' Description must read Table|FieldExpr. Without a "|", j is 0 and Left with length -1
             ' throws ArgumentException.
             j = InStr(tblFields, "|")
-            ModName = Left(tblFields, j - 1)
+            TblName = Left(tblFields, j - 1)
             FieldsName = Mid(tblFields, j + 1)
             sPositiveQuery = Replace(sWhere, "«Fields»", FieldsName)
             sNegativeQuery = Replace(sWhere_MinusQuery, "«Fields»", FieldsName)
 
-            ' The first row always takes the Else branch because CurrentTblFields starts empty,
+            ' The first row always takes the Else branch because CurrentTblName starts empty,
             ' and the length check there skips the flush.
-            If ModName = CurrentTblFields Then
-                If bNoExclusions Then
+            If TblName = CurrentTblName Then
+                If bNoInclusions Then
                     sIgnoreExcludeQuery &= "+" & NZStr(dr("Points"), "")
                 Else
                     sIgnoreExcludeQuery &= "+CASE WHEN " & sPositiveQuery & " THEN " & NZStr(dr("Points"), "") & " ELSE 0 END"
@@ -387,14 +387,14 @@ Optional ByVal SearchScope As String = Nothing) As Integer
                 End If
                 sPositiveWhere &= " OR " & sPositiveQuery
             Else
-                If Len(CurrentTblFields) > 0 Then
+                If Len(CurrentTblName) > 0 Then
                     If sExcludeQuery <> "0" Then sExcludeQuery = "CASE WHEN " & sExcludeQuery & " THEN 1 ELSE 0 END"
                     ' With only - words the WHERE is omitted, so every row of the table is scored
                     ' and only rows containing an excluded word are dropped.
-                    sSQL &= " UNION ALL SELECT " & UniqueSearchID & " AS SearchID, " & KeyField & ", " & sIgnoreExcludeQuery & " AS Points, " & sUnion & " AS Bonus, " & sExcludeQuery & " AS Exclude FROM " & CurrentTblFields & IIf(bIsEmptySearchString, "", " WHERE " & sPositiveWhere)
+                    sSQL &= " UNION ALL SELECT " & UniqueSearchID & " AS SearchID, " & KeyField & ", " & sIgnoreExcludeQuery & " AS Points, " & sUnion & " AS Bonus, " & sExcludeQuery & " AS Exclude FROM " & CurrentTblName & IIf(bIsEmptySearchString, "", " WHERE " & sPositiveWhere)
                 End If
 
-                If bNoExclusions Then
+                If bNoInclusions Then
                     sIgnoreExcludeQuery = NZStr(dr("Points"), "")
                 Else
                     sIgnoreExcludeQuery = "CASE WHEN " & sPositiveQuery & " THEN " & NZStr(dr("Points"), "") & " ELSE 0 END"
@@ -402,13 +402,13 @@ Optional ByVal SearchScope As String = Nothing) As Integer
                 sUnion = Replace(Replace(sQueryPoints, "«Points»", NZStr(dr("Points"), "") & " / -" & iCntPositiveKeyword & ".0"), "«Fields»", FieldsName)
                 sExcludeQuery = sNegativeQuery
                 sPositiveWhere = sPositiveQuery
-                CurrentTblFields = ModName
+                CurrentTblName = TblName
             End If
         Next
 
         If sExcludeQuery <> "0" Then sExcludeQuery = "CASE WHEN " & sExcludeQuery & " THEN 1 ELSE 0 END"
         ' Flush the last table's SELECT, since the loop only flushes when the table name changes.
-        sSQL &= " UNION ALL SELECT " & UniqueSearchID & " AS SearchID, " & KeyField & ", " & sIgnoreExcludeQuery & " AS Points, " & sUnion & " AS Bonus, " & sExcludeQuery & " AS Exclude FROM " & CurrentTblFields & IIf(bIsEmptySearchString, "", " WHERE " & sPositiveWhere)
+        sSQL &= " UNION ALL SELECT " & UniqueSearchID & " AS SearchID, " & KeyField & ", " & sIgnoreExcludeQuery & " AS Points, " & sUnion & " AS Bonus, " & sExcludeQuery & " AS Exclude FROM " & CurrentTblName & IIf(bIsEmptySearchString, "", " WHERE " & sPositiveWhere)
 
         ' Mid(…, 12) strips the leading " UNION ALL " (11 characters). PercentMatch sums Points +
         ' Bonus over every field row of every table that shares the key.
@@ -603,8 +603,8 @@ Optional ByVal SearchScope As String = Nothing) As Integer
         Dim ModClientPass As String
         Dim ModFields As String
         Dim sKeyFields As String
-        Dim TblName As String
-        Dim sW, sWx, sWx2, sWy As String
+        Dim CurrentTblName As String
+        Dim sWhere_PlusQuery, sWhere_MinusQuery, sWhere, sWhere_Query As String
         Dim sUnion As String
         Dim tblFields As String
         Dim IgnoreExcludeQuery As String
@@ -614,8 +614,8 @@ Optional ByVal SearchScope As String = Nothing) As Integer
         Dim CurrentNegativeQuery As String
         Dim bIsEmptySearchString As Boolean
         Dim QueryPoints As String
-        Dim ScoreModName As String
-        Dim cntScoreModName As Integer
+        Dim TblName As String
+        Dim iCntPositiveKeyword As Integer
         Dim bNoInclusions As Boolean
         Dim SearchScopeString, _sSQL, sSQL As String
 
@@ -640,11 +640,11 @@ Optional ByVal SearchScope As String = Nothing) As Integer
         Dim j As Integer
         Dim FieldsName As String
 
-        sW = ""
-        sWx = ""
-        sWy = ""
+        sWhere_PlusQuery = ""
+        sWhere_MinusQuery = ""
+        sWhere_Query = ""
         QueryPoints = ""
-        cntScoreModName = 0
+        iCntPositiveKeyword = 0
         bNoInclusions = False
         bIsEmptySearchString = False
         'Take away the starting and ending »
@@ -654,48 +654,48 @@ Optional ByVal SearchScope As String = Nothing) As Integer
                 Select Case Left(_s, 1)
                     Case "+"
                         'Includes
-                        sW = sW & " AND ' '+«Fields»+' ' LIKE " & SQLQuotes("% " & Mid(_s, 2) & " %", DBType.DBStringN)
+                        sWhere_PlusQuery = sWhere_PlusQuery & " AND ' '+«Fields»+' ' LIKE " & SQLQuotes("% " & Mid(_s, 2) & " %", DBType.DBStringN)
                     Case "-"
                         'Excludes
-                        sWx = sWx & " OR ' '+«Fields»+' ' LIKE " & SQLQuotes("% " & Mid(_s, 2) & " %", DBType.DBStringN)
+                        sWhere_MinusQuery = sWhere_MinusQuery & " OR ' '+«Fields»+' ' LIKE " & SQLQuotes("% " & Mid(_s, 2) & " %", DBType.DBStringN)
                 End Select
             Else
                 'Normal keyword
-                sWy = sWy & " OR ' '+«Fields»+' ' LIKE " & SQLQuotes("% " & _s & " %", DBType.DBStringN)
+                sWhere_Query = sWhere_Query & " OR ' '+«Fields»+' ' LIKE " & SQLQuotes("% " & _s & " %", DBType.DBStringN)
                 QueryPoints = QueryPoints & "+CASE WHEN ' '+«Fields»+' ' LIKE " & SQLQuotes("% " & _s & " %", DBType.DBStringN) & " THEN «Points» ELSE 0 END"
-                cntScoreModName = cntScoreModName + 1
+                iCntPositiveKeyword = iCntPositiveKeyword + 1
             End If
         Next
 
         'If there is no include words and no normal words
-        bIsEmptySearchString = (Len(sWy) + Len(sW)) = 0
+        bIsEmptySearchString = (Len(sWhere_Query) + Len(sWhere_PlusQuery)) = 0
 
-        If cntScoreModName > 0 Then
+        If iCntPositiveKeyword > 0 Then
             QueryPoints = Mid(QueryPoints, 2)
         Else
             QueryPoints = "0"
         End If
 
-        sWx2 = sW
-        If Len(sWx2) > 5 Then
-            sWx2 = Mid(sWx2, 6)
+        sWhere = sWhere_PlusQuery
+        If Len(sWhere) > 5 Then
+            sWhere = Mid(sWhere, 6)
             QueryPoints = Replace(QueryPoints, "«Points»", "5")
         Else
             ' Mirrors the self-contained search: with no + words every field scores its DispOrder
             ' less DispOrder/N per missing keyword. Otherwise each keyword found adds 5.
             bNoInclusions = True
-            sWx2 = Mid(sWy, 5)
+            sWhere = Mid(sWhere_Query, 5)
             QueryPoints = Replace(QueryPoints, " LIKE ", " NOT LIKE ")
         End If
-        If Len(sWx2) > 0 Then
-            sWx2 = "(" & sWx2 & ")" & sWx
+        If Len(sWhere) > 0 Then
+            sWhere = "(" & sWhere & ")" & sWhere_MinusQuery
         Else
-            sWx2 = Mid(sWx, 5)
+            sWhere = Mid(sWhere_MinusQuery, 5)
         End If
-        If Len(sWx) > 3 Then
-            sWx = Mid(sWx, 4)
+        If Len(sWhere_MinusQuery) > 3 Then
+            sWhere_MinusQuery = Mid(sWhere_MinusQuery, 4)
         Else
-            sWx = "0"
+            sWhere_MinusQuery = "0"
         End If
 
         SearchScopeString = ""
@@ -733,7 +733,7 @@ Optional ByVal SearchScope As String = Nothing) As Integer
         End If
 
         sSQL = ""
-        TblName = ""
+        CurrentTblName = ""
         IgnoreExcludeQuery = ""
         CurrentPositiveQuery = ""
         sUnion = ""
@@ -743,19 +743,19 @@ Optional ByVal SearchScope As String = Nothing) As Integer
             j = InStr(tblFields, "|")
             ' The table name is trimmed here, so stray spaces around it in Description don't split
             ' one table into two runs.
-            ScoreModName = Trim(Left(tblFields, j - 1))
+            TblName = Trim(Left(tblFields, j - 1))
             FieldsName = Mid(tblFields, j + 1)
-            PositiveQuery = Replace(sWx2, "«Fields»", FieldsName)
-            NegativeQuery = Replace(sWx, "«Fields»", FieldsName)
+            PositiveQuery = Replace(sWhere, "«Fields»", FieldsName)
+            NegativeQuery = Replace(sWhere_MinusQuery, "«Fields»", FieldsName)
 
-            'If the ScoreModName is the same as previous record
-            If ScoreModName = TblName Then
+            'If the TblName is the same as previous record
+            If TblName = CurrentTblName Then
                 If bNoInclusions Then
                     IgnoreExcludeQuery = IgnoreExcludeQuery & "+" & NZStr(dr("Points"), "")
                 Else
                     IgnoreExcludeQuery = IgnoreExcludeQuery & "+CASE WHEN " & PositiveQuery & " THEN " & NZStr(dr("Points"), "") & " ELSE 0 END"
                 End If
-                sUnion = sUnion & "+" & Replace(Replace(QueryPoints, "«Points»", NZStr(dr("Points"), "") & " / -" & cntScoreModName & ".0"), "«Fields»", FieldsName)
+                sUnion = sUnion & "+" & Replace(Replace(QueryPoints, "«Points»", NZStr(dr("Points"), "") & " / -" & iCntPositiveKeyword & ".0"), "«Fields»", FieldsName)
 
                 If NegativeQuery <> "0" Then
                     CurrentNegativeQuery = CurrentNegativeQuery & " OR " & NegativeQuery
@@ -763,11 +763,11 @@ Optional ByVal SearchScope As String = Nothing) As Integer
                 CurrentPositiveQuery = CurrentPositiveQuery & " OR " & PositiveQuery
 
             Else
-                'ScoreModName is different(new) compared to previous record
-                'To escape the 1st empty string of TblName
-                If Len(TblName) > 0 Then
+                'TblName is different(new) compared to previous record
+                'To escape the 1st empty string of CurrentTblName
+                If Len(CurrentTblName) > 0 Then
                     If CurrentNegativeQuery <> "0" Then CurrentNegativeQuery = "CASE WHEN " & CurrentNegativeQuery & " THEN 1 ELSE 0 END"
-                    sSQL &= " UNION ALL SELECT " & SearchID & " AS SearchID, " & sKeyFields & ", " & IgnoreExcludeQuery & " AS Points, " & sUnion & " AS Bonus, " & CurrentNegativeQuery & " AS Exclude FROM " & TblName & IIf(bIsEmptySearchString, "", " WHERE " & CurrentPositiveQuery)
+                    sSQL &= " UNION ALL SELECT " & SearchID & " AS SearchID, " & sKeyFields & ", " & IgnoreExcludeQuery & " AS Points, " & sUnion & " AS Bonus, " & CurrentNegativeQuery & " AS Exclude FROM " & CurrentTblName & IIf(bIsEmptySearchString, "", " WHERE " & CurrentPositiveQuery)
                 End If
 
                 If bNoInclusions Then
@@ -775,17 +775,17 @@ Optional ByVal SearchScope As String = Nothing) As Integer
                 Else
                     IgnoreExcludeQuery = "CASE WHEN " & PositiveQuery & " THEN " & NZStr(dr("Points"), "") & " ELSE 0 END"
                 End If
-                sUnion = Replace(Replace(QueryPoints, "«Points»", NZStr(dr("Points"), "") & " / -" & cntScoreModName & ".0"), "«Fields»", FieldsName)
+                sUnion = Replace(Replace(QueryPoints, "«Points»", NZStr(dr("Points"), "") & " / -" & iCntPositiveKeyword & ".0"), "«Fields»", FieldsName)
                 CurrentNegativeQuery = NegativeQuery
                 CurrentPositiveQuery = PositiveQuery
-                TblName = ScoreModName
+                CurrentTblName = TblName
             End If
         Next
 
         If CurrentNegativeQuery <> "0" Then CurrentNegativeQuery = "CASE WHEN " & CurrentNegativeQuery & " THEN 1 ELSE 0 END"
 
         ' Flush the last table's SELECT, since the loop only flushes on a change of table name.
-        sSQL &= " UNION ALL SELECT " & SearchID & " AS SearchID, " & sKeyFields & ", " & IgnoreExcludeQuery & " AS Points, " & sUnion & " AS Bonus, " & CurrentNegativeQuery & " AS Exclude FROM " & TblName & IIf(bIsEmptySearchString, "", " WHERE " & CurrentPositiveQuery)
+        sSQL &= " UNION ALL SELECT " & SearchID & " AS SearchID, " & sKeyFields & ", " & IgnoreExcludeQuery & " AS Points, " & sUnion & " AS Bonus, " & CurrentNegativeQuery & " AS Exclude FROM " & CurrentTblName & IIf(bIsEmptySearchString, "", " WHERE " & CurrentPositiveQuery)
 
         ' Mid(…, 12) strips the leading " UNION ALL ". ModName is stored with each row so
         ' GenerateDisplay can pick out this module's rows.
