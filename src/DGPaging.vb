@@ -119,22 +119,22 @@ Class DGPaging
         End If
 
         Dim SqlCommand1 As SqlCommand
-        Dim DWC1 As Integer
-        Dim TP As Integer
+        Dim RecordCount As Integer
+        Dim TotalPages As Integer
 
         SqlCommand1 = New SqlCommand(strPagingCnt, SqlConnection1)
         SqlConnection1.Open()
-        DWC1 = SqlCommand1.ExecuteScalar
+        RecordCount = SqlCommand1.ExecuteScalar
         SqlConnection1.Close()
-        lblResultCount.Text = DWC1
-        TP = ((DWC1 - 1) \ DG.PageSize) + 1
-        If DWC1 > 0 Then
+        lblResultCount.Text = RecordCount
+        TotalPages = ((RecordCount - 1) \ DG.PageSize) + 1
+        If RecordCount > 0 Then
             Dim i As Integer
 
             lblNR.Text = ""
-            lblTotalPages.Text = TP
+            lblTotalPages.Text = TotalPages
             cmbPage.Items.Clear()
-            For i = 1 To TP
+            For i = 1 To TotalPages
                 cmbPage.Items.Add(New ListItem(i, i))
             Next
             PC.Visible = True
